@@ -163,7 +163,7 @@ Continue_Query1:
             strCommand = GetObject(o, "Command")
             strLocation = GetObject(o, "Location")
 
-            If StartupDisabled(strUser, strLocation, "") Then GoTo Continue_For2
+            If srcRegistry.StartupDisabled(strUser, strLocation, "") Then GoTo Continue_For2
             strPath = GetStartupPath(strLocation, strCommand)
             ' Items with no command or no resolvable startup folder are dropped.
             If Not (Len(strCommand) > 0 And Not IsNothing(strPath)) Then GoTo Continue_For2

@@ -31,7 +31,7 @@ L4:
         Resume Next
     End Function
 
-    Private Shared Function ScanHardware(strXML As String, strNodePath As String, strBase As String) As Integer
+    Private Shared Function ScanHardware(ByRef strXML As String, strNodePath As String, strBase As String) As Integer
         Dim rkDevicesBase As RegistryKey
         Dim rkBus As RegistryKey
         Dim rkDevice As RegistryKey
@@ -446,9 +446,9 @@ L0:
                 ' "...\CurrentVersion\Run" becomes
                 ' "...\CurrentVersion\Explorer\StartupApproved\Run"; for the 32-bit view
                 ' Wow6432Node is dropped and "32" appended, giving "...\StartupApproved\Run32".
-                strRegistry = Replace(strPath, "\Run", "\Explorer\StartupApproved\Run")
+                strRegistry = Replace(strPath, "\Run", "\Explorer\StartupApproved\Run", 1, -1, CompareMethod.Text)
                 If strEnv = "Wow6432Node\" Then
-                    strRegistry = Replace(strRegistry, "Wow6432Node\", "") & "32"
+                    strRegistry = Replace(strRegistry, "Wow6432Node\", "", 1, -1, CompareMethod.Text) & "32"
                 End If
         End Select
 
@@ -471,9 +471,9 @@ L0:
         If IsNothing(rkEnum) AndAlso IsNothing(OpenSubKey(Registry.LocalMachine, "SYSTEM\CurrentControlSet\Services\" & strService)) Then
             Return Nothing
         Else
-            strEnum = strAfter(strPath, "SYSTEM\CurrentControlSet\Enum\", False, -1)
+            strEnum = strAfter(LCase(strPath), LCase("SYSTEM\CurrentControlSet\Enum\"), False, -1)
             For Each strValue In GetValueNames(rkEnum)
-                If strValue <> "Count" And strValue <> "NextInstance" And rkEnum.getValue(strValue).toString = strEnum Then
+                If strValue <> "Count" And strValue <> "NextInstance" And String.Equals(rkEnum.getValue(strValue).toString, strEnum, StringComparison.OrdinalIgnoreCase) Then
                     Return True
                 End If
             Next
