@@ -5,3 +5,5 @@ export SystemDrive="$M" SystemRoot="$M/windows" ProgramFiles="$M/program files" 
 export UserProfile="$M/users/alice" Temp="$M/users/alice/appdata/local/temp"
 export MONO_REGISTRY_PATH="$M/registry" MONO_IOMAP=all
 export WMI_REPOSITORY="$M/wmi.xml"
+S="$(dirname "$M")/bin"
+export LD_PRELOAD="$S/libkernel32.so" LD_LIBRARY_PATH="$S${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
