@@ -62,7 +62,7 @@ Public Class Main
                 Case "tld" : g_strTLD = g_nvcParameters(strKey)
                 Case "scanmode" : g_strScanMode = g_nvcParameters(strKey)
                 Case "env" : My.Settings.Environment = g_nvcParameters(strKey)
-                Case "language" : strLanguage = Localization.Supported(g_nvcParameters(strKey))
+                Case "language" : strLanguage = g_nvcParameters(strKey)
                 Case "partner" : My.Settings.CodePartner = g_nvcParameters(strKey)
                 Case "silent" : g_bHidden = True
                 Case "debug" : g_bDebug = True
@@ -70,7 +70,8 @@ Public Class Main
                 Case "output" : g_strOutput = g_nvcParameters(strKey)
             End Select
         Next
-        Localization.SetLang(If(g_nvcParameters("language") Is Nothing, My.Settings.CodeLanguage, strLanguage))
+        ' SetLang falls back to English for a language it lacks
+        Localization.SetLang(If(strLanguage = "", My.Settings.CodeLanguage, strLanguage))
         Text = Localization.Gettext("TITLE") & " " & GetScannerVersion()
         lblDisclaimer.Text = Localization.Gettext("DISCLAIMER")
         llLegal.Text = Localization.Gettext("LEGAL")

@@ -36,7 +36,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Language_GermanThenUnknownFallsBackToEnglish()
-        Localization.SetLang(Localization.Supported("de"))
+        Localization.SetLang("de")
         Assert.Equal("Senden", Localization.Gettext("SEND"))
         Localization.SetLang("xx")
         Assert.Equal("Send", Localization.Gettext("SEND"))
