@@ -15,7 +15,7 @@ Public Class Main
     Private txtXML As New TextBox
     Private lblScore As New Label
     Private WithEvents llResults As New LinkLabel
-    Private g_strXML As String
+    Private strScanXML As String
 
     Public Sub New()
         Width = 720
@@ -27,6 +27,7 @@ Public Class Main
             tlpMain.RowStyles.Add(If(intHeight = 0, New RowStyle(SizeType.Percent, 100), New RowStyle(SizeType.Absolute, intHeight)))
         Next
         pbScan.Maximum = 1000
+        pbScan.Width = 660
         txtXML.Multiline = True
         txtXML.ReadOnly = True
         txtXML.ScrollBars = ScrollBars.Both
@@ -49,7 +50,6 @@ Public Class Main
             ctlRow.AutoSize = True
             flpRow.Controls.Add(ctlRow)
         Next
-        pbScan.Width = 660
         Return flpRow
     End Function
 
@@ -88,7 +88,7 @@ Public Class Main
 
     Private Sub Main_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         If Not RunScan() Then Exit Sub
-        txtXML.Text = g_strXML
+        txtXML.Text = strScanXML
         tlpMain.GetControlFromPosition(0, ROW_DISCLAIMER).Visible = True
         txtXML.Visible = True
     End Sub
@@ -101,7 +101,7 @@ Public Class Main
     Private Function RunScan() As Boolean
         SetStatus(eScanStatus.running)
         Try
-            g_strXML = Scan.RunScan()
+            strScanXML = Scan.RunScan()
         Catch ex As Exception
             HandleError("Scan failed", ex)
             SetStatus(eScanStatus.failed)
@@ -111,7 +111,7 @@ Public Class Main
         SetStatus(eScanStatus.finished)
         UpdateProgressBar(pbScan.Maximum)
         If g_strSavePath <> "" Then
-            File.WriteAllText(g_strSavePath, g_strXML)
+            File.WriteAllText(g_strSavePath, strScanXML)
             SetStatus(eScanStatus.saved)
         End If
         Return True
@@ -119,7 +119,7 @@ Public Class Main
 
     ' Uploads the scan, over https first; the results address goes to g_strAdvice
     Private Function SendScan() As Boolean
-        Dim msScan As New MemoryStream(System.Text.Encoding.UTF8.GetBytes(g_strXML))
+        Dim msScan As New MemoryStream(System.Text.Encoding.UTF8.GetBytes(strScanXML))
 
         If Not (UploadScan(msScan, True, NAME_SERVICE, g_strAdvice) OrElse UploadScan(msScan, False, NAME_SERVICE, g_strAdvice)) Then
             g_strAdvice = Nothing
