@@ -146,6 +146,6 @@ Public Class JobTests
         Localization.SetLang("en")
         Assert.Equal("NO_SUCH:TAG", Localization.Gettext("NO_SUCH:TAG"))
         HandleError("not fatal", New Exception("x"))
-        Assert.Equal("Scan failed", Localization.Gettext("STATUS:failed"))
+        Assert.Equal("Scan or sending failed", Localization.Gettext("STATUS:failed"))
     End Sub
 End Class
