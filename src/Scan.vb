@@ -97,7 +97,8 @@ Module Scan
                     objValue = a_strParams(CInt(xeAttribute.GetAttribute("param")))
                 ElseIf strSource = SOURCE_REG Then
                     objValue = srcRegistry.GetObject(objSource, Split(strKey, ";"), strNodePath, xeAttribute.GetAttribute("type"))
-                ElseIf strSource = SOURCE_GEN Or strKey = "" Then
+                ElseIf strSource = SOURCE_GEN Or strKey = "" Or {"partition", "disktype"}.Contains(xeAttribute.GetAttribute("type")) Then
+                    ' These types read their own value; a disk's key names a property of its partition
                     objValue = Nothing
                 Else
                     objValue = WmiScanner.GetObject(objSource, strKey)
