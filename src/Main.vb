@@ -87,14 +87,22 @@ Public Class Main
     End Sub
 
     Private Sub Main_Shown(sender As Object, e As EventArgs) Handles Me.Shown
-        If Not RunScan() Then Exit Sub
+        If Not RunScan() Then
+            ' A close during the scan was put off until the scan stopped
+            If g_eScanStatus = eScanStatus.aborted Then Close()
+            Exit Sub
+        End If
         txtXML.Text = strScanXML
         tlpMain.GetControlFromPosition(0, ROW_DISCLAIMER).Visible = True
         txtXML.Visible = True
     End Sub
 
     Private Sub Main_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        If g_eScanStatus = eScanStatus.running Then g_eScanStatus = eScanStatus.aborted
+        ' Under Mono a close inside the scan's DoEvents loses the quit: Main_Shown closes after the scan
+        If g_eScanStatus = eScanStatus.running Then
+            g_eScanStatus = eScanStatus.aborted
+            e.Cancel = True
+        End If
     End Sub
 
     ' Scans the machine and saves the XML when asked; False when the scan failed or was aborted

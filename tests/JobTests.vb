@@ -26,6 +26,22 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Start_CloseDuringScanEndsWithoutSaving()
+        Dim strSave As String = Path.Combine(strTemp, "scan.xml")
+        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(strBin, "RalreVia.exe") & """ -save """ & strSave & """") With {.UseShellExecute = False})
+
+        ' The window manager's close button, pressed once the window shows
+        For Each astrRun In {({"xdotool", "search --sync --onlyvisible --name ""^RalreVia 1.0.0$"""}), ({"/usr/bin/python3", """" & Path.Combine(strBin, "../../../../../shared/wmclose.py") & """ ""RalreVia 1.0.0"""})}
+            Process.Start(New ProcessStartInfo(astrRun(0), astrRun(1)) With {.UseShellExecute = False, .RedirectStandardOutput = True}).WaitForExit(60000)
+        Next
+        Dim bEnded As Boolean = p.WaitForExit(10000)
+        If Not bEnded Then p.Kill()
+        Assert.True(bEnded)
+        Assert.Equal(0, p.ExitCode)
+        Assert.False(File.Exists(strSave))
+    End Sub
+
+    <Fact>
     Public Sub LaunchParameters_FromFileNameAndCommandLine()
         Dim strSave As String = Path.Combine(strTemp, "scan.xml")
 
