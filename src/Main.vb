@@ -148,8 +148,7 @@ Public Class Main
             lblScore.Text = If(intScore = -1, Localization.Gettext("NO_SCORE"), Localization.Gettext("SCORE") & " " & intScore)
             llResults.Text = g_strAdvice
             tlpMain.GetControlFromPosition(0, ROW_RESULTS).Visible = True
-            OpenURL(g_strAdvice)
-            SetStatus(eScanStatus.completed)
+            If OpenURL(g_strAdvice) Then SetStatus(eScanStatus.completed)
         End If
         btnSend.Enabled = True
     End Sub
