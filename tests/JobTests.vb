@@ -116,7 +116,9 @@ Public Class JobTests
         Assert.NotEqual("00000000", xeGeneral.GetAttribute("volume"))
         Assert.Matches("^[012]$", xeGeneral.GetAttribute("firewall"))
         Assert.Equal("1", xeGeneral.GetAttribute("antivirus"))
-        Assert.Equal("64-bit;2020-09-13 12:00:00", Attributes(xd, "os", "edition", "installdate"))
+        ' The DLL stand-in reports this machine's architecture: no edition but on x86-64
+        Dim strEdition As String = If(Runtime.InteropServices.RuntimeInformation.OSArchitecture = Runtime.InteropServices.Architecture.X64, "64-bit", "")
+        Assert.Equal(strEdition & ";2020-09-13 12:00:00", Attributes(xd, "os", "edition", "installdate"))
     End Sub
 
     <Fact>
