@@ -31,7 +31,7 @@ Public Class JobTests
         Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(strBin, "RalreVia.exe") & """ -save """ & strSave & """") With {.UseShellExecute = False})
 
         ' The window manager's close button, pressed once the window shows
-        For Each astrRun In {({"xdotool", "search --sync --onlyvisible --name ""^RalreVia 1.0.0$"""}), ({"/usr/bin/python3", """" & Path.Combine(strBin, "../../../../../shared/wmclose.py") & """ ""RalreVia 1.0.0"""})}
+        For Each astrRun In {({"xdotool", "search --sync --onlyvisible --name ""^RalreVia 1.0.0$"""}), ({"/usr/bin/python3", """" & Path.Combine(strBin, "../../../closewindow.py") & """ ""RalreVia 1.0.0"""})}
             Process.Start(New ProcessStartInfo(astrRun(0), astrRun(1)) With {.UseShellExecute = False, .RedirectStandardOutput = True}).WaitForExit(60000)
         Next
         Dim bEnded As Boolean = p.WaitForExit(10000)
