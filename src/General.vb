@@ -322,7 +322,9 @@ Module General
             ElseIf intNext = 5 Then
                 ' Date separated by a longer character string (MMM-dd-yyyy, yyyy-MMM-dd or yyyy-dd-MMM)
                 If Not SplitDate(strDate, strNext, strYear, strMonth, strDay, a_strTime) Then ConvertToDate = False : Exit Function
-                ' Either strMonth or strDay is alphabetical
+                ' Either strMonth or strDay may be alphabetical; the name becomes the month number
+                If Not IsNumeric(strDay) Then strSwap(strDay, strMonth)
+                If Not IsNumeric(strMonth) Then strMonth = MonthStrToNum(strMonth)
                 bAllowSwap = False
             ElseIf intNext = 3 Then
                 ' Format dd-MMM-yyyy / used by smartmontools
@@ -368,8 +370,8 @@ Module General
             End If
             If bIncludeTime Then
                 ' Time parts left unset become 0 through CInt, so a date without time reads as
-                ' 00:00:00.
-                tDate = New Date(CInt(strYear), CInt(strMonth), CInt(strDay), CInt(a_strTime(0)), CInt(a_strTime(1)), CInt(a_strTime(2)))
+                ' 00:00:00. A hexadecimal timestamp has no date strings and keeps its own time.
+                If strDay <> "" Then tDate = New Date(CInt(strYear), CInt(strMonth), CInt(strDay), CInt(a_strTime(0)), CInt(a_strTime(1)), CInt(a_strTime(2)))
                 strDate = Format(tDate, "yyyy-MM-dd HH:mm:ss")
             Else
                 strDate = Format(tDate, "yyyy-MM-dd")
@@ -398,6 +400,8 @@ Module General
             strItem3 = a_strDate(UBound(a_strDate))
             a_strTime = Split(Mid(strDate, 12, 8), ":")
         End If
+        ' A time without seconds still gives three parts, the missing ones Nothing
+        ReDim Preserve a_strTime(2)
         SplitDate = True
     End Function
     Private Function MonthStrToNum(aMonth As String) As String

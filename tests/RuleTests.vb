@@ -33,9 +33,10 @@ Public Class RuleTests
     <Fact>
     Public Sub ConvertToDate_FormatsAndInvalid()
         For Each astrCase In {({"20240115", "2024-01-15"}), ({"20200913120000.000000+120", "2020-09-13 12:00:00"}), ({"31/12/2020", "2020-12-31"}),
-                              ({"0x5F5E1000", "2020-09-13"}), ({"15Jan2024", "2024-01-15"}), ({"", ""})}
+                              ({"0x5F5E1000", "2020-09-13"}), ({"15Jan2024", "2024-01-15"}), ({"", ""}), ({"0x5F5E1000", "2020-09-13 12:26:40"}),
+                              ({"12/31/2020 10:30", "2020-12-31 10:30:00"}), ({"2024-Jan-15", "2024-01-15"}), ({"2024-15-Jan", "2024-01-15"})}
             Dim strDate As String = astrCase(0)
-            Assert.True(ConvertToDate(strDate, astrCase(0).Contains(".")))
+            Assert.True(ConvertToDate(strDate, astrCase(1).Contains(":")))
             Assert.Equal(astrCase(1), strDate)
         Next
         For Each strBad As String In {"2024", "2024x13y45", "13/13/2020"}
