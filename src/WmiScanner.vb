@@ -51,7 +51,9 @@ Public Class WmiScanner
                     On Error GoTo Err_Subfld
                     ' Each placeholder is read from the previous part's result. If that part
                     ' returned no rows, GetObject returns Nothing and the next query is built with
-                    ' an empty value.
+                    ' an empty value. The slot is cleared first, so no row of an earlier base row
+                    ' stays in it.
+                    moQueries(i) = Nothing
                     strValue = GetObject(moQueries(i - 1), match.Groups(1).Value)
                     ' Backslashes and single quotes are escaped before the value goes inside a WQL
                     ' string literal, so C:\Temp becomes C:\\Temp and O'Neil becomes O\'Neil.

@@ -66,7 +66,8 @@ Public Class JobTests
 
         Assert.True(WmiScanner.ScanSection(strXML, "scan.network.adapter", "CIMV2:Win32_NetworkAdapter;CIMV2:Win32_NetworkAdapterConfiguration WHERE Index='{Index}'"))
         Assert.Equal("<adapter name=""Intel(R) Ethernet Connection"" mac=""00:1B:21:3A:4F:10"" status=""OK"" ip=""192.0.2.15;fe80::1"" dhcp=""True""/>" &
-                     "<adapter name=""Sample Wireless Adapter"" mac=""00:1B:21:3A:4F:11"" status=""Device disabled"" dhcp=""False""/>", strXML)
+                     "<adapter name=""Sample Wireless Adapter"" mac=""00:1B:21:3A:4F:11"" status=""Device disabled"" dhcp=""False""/>" &
+                     "<adapter name=""Bluetooth Device (Personal Area Network)"" mac=""00:1B:21:3A:4F:12"" status=""OK""/>", strXML)
     End Sub
 
     <Fact>

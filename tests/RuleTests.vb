@@ -101,7 +101,7 @@ Public Class RuleTests
         Dim strXML As String = ""
 
         Assert.True(WmiScanner.ScanSection(strXML, "scan.network.adapter", "CIMV2:Win32_NetworkAdapter;CIMV2:Win32_Missing WHERE Index='{Index}'"))
-        Assert.Equal(2, strXML.Split("<"c).Length - 1)
+        Assert.Equal(3, strXML.Split("<"c).Length - 1)
         Assert.DoesNotContain("ip=", strXML)
         strXML = ""
         Assert.False(WmiScanner.ScanSection(strXML, "scan.system.battery", "CIMV2:Win32_Missing"))
