@@ -115,14 +115,14 @@ Module General
         End If
     End Function
     <DllImport("shlwapi.dll", EntryPoint:="SHLoadIndirectString", CharSet:=CharSet.Unicode)>
-    Private Function SHLoadIndirectString(pszSource As String, pszOutBuf As System.Text.StringBuilder, cchOutBuf As UInt32, ppvReserved As Int64) As UInt32
+    Private Function SHLoadIndirectString(pszSource As String, pszOutBuf As System.Text.StringBuilder, cchOutBuf As UInt32, ppvReserved As IntPtr) As UInt32
     End Function
     Public Function GetIndirectString(strIn As String) As String
         Dim hr As UInt32
         Dim strOut As New System.Text.StringBuilder(2048)
         ' On any non-zero result, the text after the first semicolon is returned, or the whole
         ' input when there is none.
-        hr = SHLoadIndirectString(strIn, strOut, System.Convert.ToUInt32(strOut.Capacity), 0)
+        hr = SHLoadIndirectString(strIn, strOut, System.Convert.ToUInt32(strOut.Capacity), IntPtr.Zero)
         If hr = &H0 Then
             GetIndirectString = strOut.ToString
         Else
@@ -168,7 +168,7 @@ Module General
         ' See http://stackoverflow.com/questions/572342/net-equivalent-of-wscgetsecurityproviderhealth
         Dim iStatus As Integer
         Try
-            WscGetSecurityProviderHealth(idProvider, iStatus)
+            If WscGetSecurityProviderHealth(idProvider, iStatus) <> 0 Then Return Nothing
             GetSecurityStatus = iStatus.ToString
         Catch ex As Exception
             HandleError("Failed to get security status", ex)
@@ -597,10 +597,10 @@ Module General
             If intValue1 < intValue2 Then Return -1
             If intValue1 > intValue2 Then Return 1
         Next
-        ' After the loop, i points past the last segment of version 1, and the next segment of
-        ' version 2 decides: 1.2 against 1.2.1 gives -1.
+        ' After the loop, i points past the last segment of version 1, and the remaining segments
+        ' of version 2 decide: 1.2 against 1.2.1 or 1.2.0.1 gives -1.
         If i <= UBound(strSegment2) Then
-            If Val(strSegment2(i)) > 0 Then CompareVersions = -1 Else CompareVersions = 0
+            If strSegment2.Skip(i).Any(Function(s) Val(s) > 0) Then CompareVersions = -1 Else CompareVersions = 0
         Else
             CompareVersions = 0
         End If
@@ -665,7 +665,8 @@ Module General
             ' becomes "5 of 10". %0 is replaced by "".
             Dim a_strValue() As String = Split("," & match.Groups(1).Value, ",")
             strValue = strBefore(strValue, ";(").TrimEnd()
-            For i As Integer = 0 To UBound(a_strValue)
+            ' From the last value down, so %1 is not replaced inside %10
+            For i As Integer = UBound(a_strValue) To 0 Step -1
                 strValue = strValue.Replace("%" & CStr(i), a_strValue(i))
             Next
         End If

@@ -46,7 +46,7 @@ void GetNativeSystemInfo(void *info)
 }
 
 /* A string that is not indirect ("@...") comes back as it is; an indirect one can't be loaded. */
-uint32_t SHLoadIndirectString(const uint16_t *source, uint16_t *out, uint32_t out_size, int64_t reserved)
+uint32_t SHLoadIndirectString(const uint16_t *source, uint16_t *out, uint32_t out_size, void *reserved)
 {
     uint32_t i;
 
