@@ -27,9 +27,10 @@ retry:
             ' Format is "TAG=Result"
             aSplit = Split(rdr.ReadLine, "=", 2)
             ' A limit of 2 keeps any "=" inside the text. A repeated tag is appended, and Get then
-            ' returns the values joined by commas.
-            g_nvcXlate.Add(aSplit(0), aSplit(1))
+            ' returns the values joined by commas. A line without "=" holds no translation.
+            If UBound(aSplit) = 1 Then g_nvcXlate.Add(aSplit(0), aSplit(1))
         End While
+        rdr.Close()
 
         ' Saves the language actually loaded, so "en" is saved after a fallback.
         My.Settings.CodeLanguage = strLang

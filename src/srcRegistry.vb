@@ -51,11 +51,15 @@ L4:
                     ' Devices sit three levels deep (bus, device, instance); the device key's last
                     ' segment is passed, e.g. "...\Enum\PCI\DEV_A" gives "DEV_A".
                     GetAttributes(strXML, strNodePath, "reg", rkUnique, {Mid(rkDevice.Name, InStrRev(rkDevice.Name, "\") + 1)})
+                    If Not IsNothing(rkUnique) Then rkUnique.Close()
                     Main.UpdateProgressBar(-1)
                     intCountCollected += 1
                 Next
+                If Not IsNothing(rkDevice) Then rkDevice.Close()
             Next
+            If Not IsNothing(rkBus) Then rkBus.Close()
         Next
+        If Not IsNothing(rkDevicesBase) Then rkDevicesBase.Close()
 
         Return intCountCollected
 L0:
@@ -98,9 +102,11 @@ L0:
                 For Each sProduct In GetSubKeyNames(rkSoftware)
                     rkProduct = OpenSubKey(rkSoftware, sProduct)
                     GetAttributes(strXML, strNodePath, "reg", rkProduct, {sProduct, sUser, strWrite6432})
+                    If Not IsNothing(rkProduct) Then rkProduct.Close()
                     Main.UpdateProgressBar(-1)
                     intCountCollected += 1
                 Next
+                If Not IsNothing(rkSoftware) Then rkSoftware.Close()
             Next
         Next
 
@@ -130,6 +136,7 @@ L0:
                 Main.UpdateProgressBar(-1)
                 intCountCollected += 1
             End If
+            objProcess.Dispose()
         Next
 
         Return intCountCollected
@@ -151,6 +158,7 @@ L0:
                 If Not IsNothing(strValue) Then
                     g_nvcUsers.Add(strKey, strValue)
                 End If
+                regUsers.Close()
             End If
         Next
 
@@ -233,6 +241,7 @@ L0:
                             End If
                         End If
                     Next
+                    If Not IsNothing(regRun) Then regRun.Close()
                 Next
             Next
 
@@ -249,7 +258,7 @@ L0:
     ''' whole path relative to LocalMachine. A Nothing path reads from rkUse instead.
     ''' </summary>
     Public Shared Function ReadKey(strPath As String, strKey As String, Optional rkUse As RegistryKey = Nothing) As Object
-        Dim rkRegistry As RegistryKey
+        Dim rkRegistry As RegistryKey = Nothing
         Dim blnRemove As Boolean
 
         blnRemove = True
@@ -318,6 +327,9 @@ L0:
         Catch ex As System.Security.SecurityException
         Catch ex As Exception
             HandleError("Failure to ReadKey (" & strPath & "): " & strKey, ex, "", "", False)
+        Finally
+            ' A key opened here from a path is closed; rkUse stays the caller's
+            If Not IsNothing(strPath) AndAlso Not IsNothing(rkRegistry) Then rkRegistry.Close()
         End Try
 
         Return Nothing
