@@ -678,7 +678,7 @@ Module General
         Dim strValue As String
         ' Errors go to HandleError, and execution resumes with the statement after the failing
         ' one.
-        On Error GoTo L5
+        On Error GoTo ErrorHandler
         ' The table is built once, on the first call, and later calls only read it. Entries are
         ' processed in ga_strEnv order, so SystemRoot and UserProfile are stored before the
         ' Recycler and UserProfile\.. entries that may read them back through EnvVar.
@@ -743,7 +743,7 @@ Module General
             If Not bAll And strValue.Contains(",") Then strValue = strValue.Split(","c)(0)
             Return strValue
         End If
-L5:
+ErrorHandler:
         HandleError("EnvVar failed: " & Err.Description)
         Resume Next
     End Function

@@ -7,7 +7,7 @@ Public Class srcRegistry
     Public Shared Function ScanSection(ByRef strXML As String, strNodePath As String, strBase As String) As Boolean
         ' Resume Next continues after the failing statement, so one bad key does not stop the scan
         ' and True is still returned.
-        On Error GoTo L4
+        On Error GoTo ErrorHandler
 
         Dim rkProcess As RegistryKey
 
@@ -26,7 +26,7 @@ Public Class srcRegistry
 
         Return True
 
-L4:
+ErrorHandler:
         HandleError("ScanSection failed: " & Err.Description, Nothing, "", "", False)
         Resume Next
     End Function
@@ -38,7 +38,7 @@ L4:
         Dim rkUnique As RegistryKey
         Dim intCountCollected As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         rkDevicesBase = OpenSubKey(Registry.LocalMachine, strBase)
 
@@ -62,7 +62,7 @@ L4:
         If Not IsNothing(rkDevicesBase) Then rkDevicesBase.Close()
 
         Return intCountCollected
-L0:
+ErrorHandler:
         HandleError("ScanHardware failed: " & Err.Description, Nothing, "", "", False)
         Resume Next
     End Function
@@ -75,7 +75,7 @@ L0:
         Dim intCountCollected As Integer
         Dim astrWrite6432 As String()
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         GetUserNames()
 
@@ -112,7 +112,7 @@ L0:
 
         Return intCountCollected
 
-L0:
+ErrorHandler:
         HandleError("ScanSoftware failed: " & Err.Description, Nothing, "", "", False)
         Resume Next
     End Function
@@ -146,7 +146,7 @@ L0:
         Dim strKey As String
         Dim strValue As String
         Dim regUsers As RegistryKey
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         g_nvcUsers = New NameValueCollection
 
@@ -163,7 +163,7 @@ L0:
         Next
 
         Exit Sub
-L0:
+ErrorHandler:
         HandleError("GetUserNames failed: " & Err.Description, Nothing, "", "", False)
         Resume Next
     End Sub
@@ -189,7 +189,7 @@ L0:
         Dim strCommand As String
         Dim intCountCollected As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         ' One slot more than the user hives: slot 0 stays empty and stands for LocalMachine, e.g.
         ' 4 hives fill slots 1 to 4.
@@ -248,7 +248,7 @@ L0:
         Next
 
         Exit Sub
-L0:
+ErrorHandler:
         HandleError("GetStartup failed: " & Err.Description, Nothing, "", "", False)
         Resume Next
     End Sub
