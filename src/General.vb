@@ -164,7 +164,7 @@ Module General
     Public Declare Function WscGetSecurityProviderHealth Lib "Wscapi" (ByVal InValue As Integer, ByRef outValue As Integer) _
        As Int32
     ' See http://msdn.microsoft.com/en-us/library/windows/desktop/bb418165%28v=vs.85%29.aspx
-    Public Function GetSecurityStatus(Optional idProvider As Integer = &H7F) As String
+    Public Function GetSecurityStatus(Optional idProvider As Integer = _WSC_SECURITY_PROVIDER.WSC_SECURITY_PROVIDER_ALL) As String
         ' See http://stackoverflow.com/questions/572342/net-equivalent-of-wscgetsecurityproviderhealth
         Dim iStatus As Integer
         Try

@@ -71,7 +71,7 @@ Err_Subfld:
 Continue_For1:
             Next
 
-            GetAttributes(strXML, strNodePath, "wmi", moQueries, New String() {})
+            GetAttributes(strXML, strNodePath, SOURCE_WMI, moQueries, New String() {})
             GoTo Continue_For
 Err_Field:
             HandleError("WMI item error (SELECT * FROM " & astrQuery(1) & "): " & Err.Description, Nothing, "", "", False)

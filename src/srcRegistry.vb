@@ -21,7 +21,7 @@ Public Class srcRegistry
             Case Else
                 ' Other sections read strBase under LocalMachine with no extra parameters.
                 rkProcess = OpenSubKey(Registry.LocalMachine, strBase)
-                GetAttributes(strXML, strNodePath, "reg", rkProcess, New String() {})
+                GetAttributes(strXML, strNodePath, SOURCE_REG, rkProcess, New String() {})
         End Select
 
         Return True
@@ -50,7 +50,7 @@ ErrorHandler:
                     rkUnique = OpenSubKey(rkDevice, sUnique)
                     ' Devices sit three levels deep (bus, device, instance); the device key's last
                     ' segment is passed, e.g. "...\Enum\PCI\DEV_A" gives "DEV_A".
-                    GetAttributes(strXML, strNodePath, "reg", rkUnique, {Mid(rkDevice.Name, InStrRev(rkDevice.Name, "\") + 1)})
+                    GetAttributes(strXML, strNodePath, SOURCE_REG, rkUnique, {Mid(rkDevice.Name, InStrRev(rkDevice.Name, "\") + 1)})
                     If Not IsNothing(rkUnique) Then rkUnique.Close()
                     Main.UpdateProgressBar(-1)
                     intCountCollected += 1
@@ -85,7 +85,7 @@ ErrorHandler:
         astrUsers(0) = ""
         GetSubKeyNames(Registry.Users).CopyTo(astrUsers, 1)
 
-        astrWrite6432 = {"", "Wow6432Node\"}
+        astrWrite6432 = {"", BIT32NODE}
 
         For Each strWrite6432 In astrWrite6432
             ' Inserts the bitness folder after "SOFTWARE\", e.g. "SOFTWARE\A\B" becomes
@@ -101,7 +101,7 @@ ErrorHandler:
 
                 For Each sProduct In GetSubKeyNames(rkSoftware)
                     rkProduct = OpenSubKey(rkSoftware, sProduct)
-                    GetAttributes(strXML, strNodePath, "reg", rkProduct, {sProduct, sUser, strWrite6432})
+                    GetAttributes(strXML, strNodePath, SOURCE_REG, rkProduct, {sProduct, sUser, strWrite6432})
                     If Not IsNothing(rkProduct) Then rkProduct.Close()
                     Main.UpdateProgressBar(-1)
                     intCountCollected += 1
@@ -132,7 +132,7 @@ ErrorHandler:
                 Catch
                     strPath = ""
                 End Try
-                GetAttributes(strXML, strNodePath, "reg", Nothing, {objProcess.Id, strName, strPath})
+                GetAttributes(strXML, strNodePath, SOURCE_REG, Nothing, {objProcess.Id, strName, strPath})
                 Main.UpdateProgressBar(-1)
                 intCountCollected += 1
             End If
@@ -201,7 +201,7 @@ ErrorHandler:
         If bAll Then
             saEnvironment.Add("")
         End If
-        saEnvironment.Add("Wow6432Node\")
+        saEnvironment.Add(BIT32NODE)
 
         For Each sEnvironmentString In saEnvironment
             For Each strStart In {"Run", "RunOnce", "RunServices"}
@@ -459,8 +459,8 @@ ErrorHandler:
                 ' "...\CurrentVersion\Explorer\StartupApproved\Run"; for the 32-bit view
                 ' Wow6432Node is dropped and "32" appended, giving "...\StartupApproved\Run32".
                 strRegistry = Replace(strPath, "\Run", "\Explorer\StartupApproved\Run", 1, -1, CompareMethod.Text)
-                If strEnv = "Wow6432Node\" Then
-                    strRegistry = Replace(strRegistry, "Wow6432Node\", "", 1, -1, CompareMethod.Text) & "32"
+                If strEnv = BIT32NODE Then
+                    strRegistry = Replace(strRegistry, BIT32NODE, "", 1, -1, CompareMethod.Text) & "32"
                 End If
         End Select
 
