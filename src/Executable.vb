@@ -19,7 +19,7 @@ Module Executable
 	'----------------------------------------------------------------
 
 	Public Function GetScannerVersion() As String
-		Return Application.ProductVersion.ToString()
+		Return Application.ProductVersion
 	End Function 
 
 
@@ -173,7 +173,7 @@ ErrorHandler:
          Dim rsp As HttpWebResponse = Nothing
          Dim request As Stream = Nothing
          Dim strBreak As String
-         Dim buffer As Byte() = New Byte(1024) {}
+         Dim buffer As Byte()
 
          Try
 

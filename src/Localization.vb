@@ -4,7 +4,7 @@ Public Class Localization
     Private Shared g_nvcXlate As New Collections.Specialized.NameValueCollection
 
     Public Shared Sub SetLang(strLang As String)
-        Dim s, aSplit() As String
+        Dim aSplit() As String
         Dim asm As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
         Dim rdr As StreamReader
 

@@ -104,8 +104,7 @@ Continue_Return:
         ' ProcessId != 0 limits this to running services. Entries are keyed by process id, so
         ' services sharing one process merge into one entry.
         Dim oSearcher As New ManagementObjectSearcher("root\CIMV2", "SELECT ProcessId, DisplayName, PathName, StartMode, StartName, Description FROM Win32_Service WHERE ProcessId != 0")
-        For Each oQuery As ManagementObject In oSearcher.Get
-            Dim o As ManagementObject = oQuery
+        For Each o As ManagementObject In oSearcher.Get
             On Error GoTo err_Field1
 
             strKey = GetObject(o, "ProcessId")
@@ -157,8 +156,7 @@ Continue_Query1:
 
         On Error GoTo err_Query2
         oSearcher = New ManagementObjectSearcher("root\CIMV2", "SELECT Name, Command, Location, User FROM Win32_StartupCommand")
-        For Each oQuery As ManagementObject In oSearcher.Get
-            Dim o As ManagementObject = oQuery
+        For Each o As ManagementObject In oSearcher.Get
             On Error GoTo err_Field2
 
             strUser = GetObject(o, "Name")
@@ -266,7 +264,7 @@ Err_Startups:
             Dim oSearcher As New ManagementObjectSearcher("root\Microsoft\Windows\Storage", "SELECT * FROM MSFT_PhysicalDisk WHERE DeviceId='" & i.ToString & "'")
             For Each oQuery In oSearcher.Get
                 ' Only the first matching disk is read.
-                Return DirectCast(oQuery, ManagementObject).GetPropertyValue("MediaType")
+                Return oQuery.GetPropertyValue("MediaType")
             Next
         Catch ex As ManagementException
             HandleError("Error getting disk media type: " & ex.Message, Nothing, "", "", False)
@@ -285,7 +283,7 @@ Err_Startups:
             ' associated partition is returned.
             Dim oSearcher As New ManagementObjectSearcher("root\CIMV2", "ASSOCIATORS OF {Win32_LogicalDisk.DeviceID='" & Replace(strVolume, "\", "") & "'} WHERE ResultClass=Win32_DiskPartition")
             For Each oQuery In oSearcher.Get
-                Return DirectCast(oQuery, ManagementObject).GetPropertyValue(strKey)
+                Return oQuery.GetPropertyValue(strKey)
             Next
         Catch ex As ManagementException
             HandleError("Error getting disk info: " & ex.Message, Nothing, "", "", False)

@@ -81,7 +81,7 @@ ErrorHandler:
 
         ' Slot 0 is the empty name for LocalMachine; user hives are copied into slots 1 to
         ' SubKeyCount.
-        ReDim astrUsers(CInt(Registry.Users.SubKeyCount))
+        ReDim astrUsers(Registry.Users.SubKeyCount)
         astrUsers(0) = ""
         GetSubKeyNames(Registry.Users).CopyTo(astrUsers, 1)
 
@@ -193,7 +193,7 @@ ErrorHandler:
 
         ' One slot more than the user hives: slot 0 stays empty and stands for LocalMachine, e.g.
         ' 4 hives fill slots 1 to 4.
-        ReDim sUsers(CInt(Registry.Users.SubKeyCount))
+        ReDim sUsers(Registry.Users.SubKeyCount)
         sUsers(0) = ""
         GetSubKeyNames(Registry.Users).CopyTo(sUsers, 1)
 
@@ -476,7 +476,7 @@ ErrorHandler:
     ''' otherwise False.
     ''' </summary>
     Public Shared Function DeviceConnected(strPath As String, strService As String) As Object
-        Dim rkEnum As Object
+        Dim rkEnum As RegistryKey
         Dim strEnum As String
 
         rkEnum = OpenSubKey(Registry.LocalMachine, "SYSTEM\CurrentControlSet\Services\" & strService & "\Enum")
@@ -485,7 +485,7 @@ ErrorHandler:
         Else
             strEnum = strAfter(LCase(strPath), LCase("SYSTEM\CurrentControlSet\Enum\"), False, -1)
             For Each strValue In GetValueNames(rkEnum)
-                If strValue <> "Count" And strValue <> "NextInstance" And String.Equals(rkEnum.getValue(strValue).toString, strEnum, StringComparison.OrdinalIgnoreCase) Then
+                If strValue <> "Count" And strValue <> "NextInstance" And String.Equals(rkEnum.GetValue(strValue).ToString, strEnum, StringComparison.OrdinalIgnoreCase) Then
                     Return True
                 End If
             Next
