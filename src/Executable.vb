@@ -123,13 +123,13 @@ Module Executable
       End Sub
 
       Private Sub GetAppParameters(ByRef nvcParameters As NameValueCollection, ByVal strURL As String)
-         Dim reQString As Match = Regex.Match(strURL, "^https?:\/\/app.ralrevia.example(\/[a-z]{3,})?(\/[a-z]{2})?(\/[a-z0-9]*)?(\/.*)?$", RegexOptions.IgnoreCase)
-         If reQString.Success Then
+         Dim mURL As Match = Regex.Match(strURL, "^https?:\/\/app.ralrevia.example(\/[a-z]{3,})?(\/[a-z]{2})?(\/[a-z0-9]*)?(\/.*)?$", RegexOptions.IgnoreCase)
+         If mURL.Success Then
 
-            If reQString.Groups(1).Value <> "" Then nvcParameters.Add("env", Mid(reQString.Groups(1).Value, 2))
-            If reQString.Groups(2).Value <> "" Then nvcParameters.Add("language", Mid(reQString.Groups(2).Value, 2))
-            If reQString.Groups(3).Value <> "" Then nvcParameters.Add("partner", Mid(reQString.Groups(3).Value, 2))
-            If reQString.Groups(4).Value <> "" Then nvcParameters.Add("reference", System.Uri.UnescapeDataString(Mid(reQString.Groups(4).Value, 2)))
+            If mURL.Groups(1).Value <> "" Then nvcParameters.Add("env", Mid(mURL.Groups(1).Value, 2))
+            If mURL.Groups(2).Value <> "" Then nvcParameters.Add("language", Mid(mURL.Groups(2).Value, 2))
+            If mURL.Groups(3).Value <> "" Then nvcParameters.Add("partner", Mid(mURL.Groups(3).Value, 2))
+            If mURL.Groups(4).Value <> "" Then nvcParameters.Add("reference", System.Uri.UnescapeDataString(Mid(mURL.Groups(4).Value, 2)))
          End If
       End Sub
 
@@ -145,14 +145,14 @@ Module Executable
             For Each p In pList
                ' The split is limited to 2 parts, so "a=b=c" gives a="b=c". A pair without "="
                ' gets an empty value.
-               Dim deQuery() As String = p.Split(New Char() {"="c}, 2)
+               Dim astrPair() As String = p.Split(New Char() {"="c}, 2)
                Dim strValue As String
-               If deQuery.Length = 2 Then
-                  strValue = System.Uri.UnescapeDataString(deQuery(1))
+               If astrPair.Length = 2 Then
+                  strValue = System.Uri.UnescapeDataString(astrPair(1))
                Else
                   strValue = ""
                End If
-               nvcParameters.Add(deQuery(0), strValue)
+               nvcParameters.Add(astrPair(0), strValue)
             Next
          End If
 
@@ -168,7 +168,7 @@ ErrorHandler:
       Public Function UploadScan(ByRef msScan As MemoryStream, ByVal bHttps As Boolean, ByRef strFileName As String, ByRef strURLAdvice As String) As Boolean
 
          'Upload Scan Start
-         Dim strRequest As HttpWebRequest = WebRequest.Create(Main.UploadURL(bHttps))
+         Dim hwrRequest As HttpWebRequest = WebRequest.Create(Main.UploadURL(bHttps))
          ' Declared outside Try so that Finally can close whatever was opened.
          Dim rsp As HttpWebResponse = Nothing
          Dim request As Stream = Nothing
@@ -178,16 +178,16 @@ ErrorHandler:
          Try
 
             ' Set the Method property of the request to POST.
-            strRequest.Timeout = 60000
-            strRequest.Method = "POST"
+            hwrRequest.Timeout = 60000
+            hwrRequest.Method = "POST"
 
             ' The same tick-based boundary opens the part and, with a trailing "--", closes the
             ' body.
             strBreak = "----------" & Date.Now.Ticks.ToString("x")
-            strRequest.ContentType = "multipart/form-data; boundary=" & strBreak
+            hwrRequest.ContentType = "multipart/form-data; boundary=" & strBreak
 
             ' Get the request stream.
-            request = strRequest.GetRequestStream()
+            request = hwrRequest.GetRequestStream()
 
             Dim sbHeader As New Text.StringBuilder()
             sbHeader.AppendLine("--" & strBreak)
@@ -216,7 +216,7 @@ ErrorHandler:
             request.Close()
 
             ' Get response
-            rsp = strRequest.GetResponse()
+            rsp = hwrRequest.GetResponse()
 
             ' The results link comes back in the "url" header. If it is missing the upload counts
             ' as failed.
@@ -251,13 +251,13 @@ ErrorHandler:
             Try
 
                 Dim strHTML As String
-                Dim strRequest As HttpWebRequest
+                Dim hwrRequest As HttpWebRequest
 				' Every "summary" is replaced. Example: ".../summary/abc" becomes ".../score/abc".
-				strRequest = WebRequest.Create(strURLAdvice.Replace("summary", "score"))
-				strRequest.Timeout = 60000
-				strRequest.Method = "GET"
+				hwrRequest = WebRequest.Create(strURLAdvice.Replace("summary", "score"))
+				hwrRequest.Timeout = 60000
+				hwrRequest.Method = "GET"
 
-            rsp = strRequest.GetResponse()
+            rsp = hwrRequest.GetResponse()
             strHTML = New StreamReader(rsp.GetResponseStream()).ReadToEnd
             rsp.Close()
 

@@ -130,7 +130,7 @@ Module General
         End If
     End Function
     Public Declare Auto Function GetSystemMetrics Lib "user32.dll" (ByVal smIndex As Int32) As Int32
-    Public Function GetOSedition(objValueKey As Integer) As String
+    Public Function GetOSedition(intSuiteMask As Integer) As String
         ' See http://msdn.microsoft.com/en-us/en-en/library/windows/desktop/ms724385%28v=vs.85%29.aspx
         GetOSedition = Nothing
         ' Only these exact names set an edition. Otherwise the result stays Nothing unless the
@@ -149,7 +149,7 @@ Module General
                 End If
             Case "Microsoft Windows Server 2003 for Small Business Server"
                 ' See http://www.microsoft.com/windowsserver2003/evaluation/spo/compare.mspx
-                If objValueKey And &H8000 Then
+                If intSuiteMask And &H8000 Then
                     GetOSedition = "Windows Home Server"
                 End If
         End Select

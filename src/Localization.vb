@@ -13,8 +13,8 @@ Public Class Localization
             strLang = g_ciCurrentUI.TwoLetterISOLanguageName
         End If
 retry:
-        Dim str As Stream = asm.GetManifestResourceStream(Application.ProductName & "." & strLang & XLATE_EXT)
-        If str Is Nothing Then
+        Dim stmXlate As Stream = asm.GetManifestResourceStream(Application.ProductName & "." & strLang & XLATE_EXT)
+        If stmXlate Is Nothing Then
             If strLang = "en" Then
                 HandleError("Failed to load English translations")
             Else
@@ -22,7 +22,7 @@ retry:
                 GoTo retry
             End If
         End If
-        rdr = New StreamReader(str)
+        rdr = New StreamReader(stmXlate)
         While rdr.Peek > -1
             ' Format is "TAG=Result"
             aSplit = Split(rdr.ReadLine, "=", 2)

@@ -9,7 +9,7 @@ Public Class srcRegistry
         ' and True is still returned.
         On Error GoTo ErrorHandler
 
-        Dim rkProcess As RegistryKey
+        Dim rkSection As RegistryKey
 
         Select Case strNodePath
             Case "scan.hardware.device"
@@ -20,8 +20,8 @@ Public Class srcRegistry
                 ScanProcesses(strXML, strNodePath, strBase)
             Case Else
                 ' Other sections read strBase under LocalMachine with no extra parameters.
-                rkProcess = OpenSubKey(Registry.LocalMachine, strBase)
-                GetAttributes(strXML, strNodePath, SOURCE_REG, rkProcess, New String() {})
+                rkSection = OpenSubKey(Registry.LocalMachine, strBase)
+                GetAttributes(strXML, strNodePath, SOURCE_REG, rkSection, New String() {})
         End Select
 
         Return True
@@ -68,7 +68,7 @@ ErrorHandler:
     End Function
 
     Private Shared Function ScanSoftware(ByRef strXML As String, strNodePath As String, ByRef strBase As String) As Integer
-        Dim rkBaseKey As String
+        Dim strBaseKey As String
         Dim rkSoftware As RegistryKey
         Dim rkProduct As RegistryKey
         Dim astrUsers As String()
@@ -91,12 +91,12 @@ ErrorHandler:
             ' Inserts the bitness folder after "SOFTWARE\", e.g. "SOFTWARE\A\B" becomes
             ' "SOFTWARE\Wow6432Node\A\B"; a base without "SOFTWARE\" is read unchanged in both
             ' passes.
-            rkBaseKey = Replace(strBase, "SOFTWARE\", "SOFTWARE\" & strWrite6432)
+            strBaseKey = Replace(strBase, "SOFTWARE\", "SOFTWARE\" & strWrite6432)
             For Each sUser In astrUsers
                 If sUser = "" Then
-                    rkSoftware = OpenSubKey(Registry.LocalMachine, rkBaseKey)
+                    rkSoftware = OpenSubKey(Registry.LocalMachine, strBaseKey)
                 Else
-                    rkSoftware = OpenSubKey(Registry.Users, sUser & "\" & rkBaseKey)
+                    rkSoftware = OpenSubKey(Registry.Users, sUser & "\" & strBaseKey)
                 End If
 
                 For Each sProduct In GetSubKeyNames(rkSoftware)
